@@ -148,7 +148,7 @@ Public Class clsACR38_Synchronous
             .bINS = 1
             .bP1 = 0
             .bP2 = 0
-            .bLe = 1
+            .bLc = 1
         End With
 
         ' The data byte is the enum value plus 3, so k8bytes (0) sends 3 and k128bytes (4) sends

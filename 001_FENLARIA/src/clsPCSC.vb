@@ -405,7 +405,7 @@ Public Structure Scard_Status
     ''' </summary>
     Friend Class winSCard
         Friend Declare Function SCardEstablishContext Lib "winscard.dll" (ByVal dwScope As Integer, ByVal pvReserved1 As Integer, ByVal pvReserved2 As Integer, ByRef phContext As Integer) As Integer
-        Friend Declare Function SCardListReadersA Lib "winscard.dll" (ByVal hContext As Integer, ByVal mzGroup As String, ByVal ReaderList As String, ByRef pcchReaders As Integer) As Integer
+        Friend Declare Function SCardListReadersA Lib "winscard.dll" (ByVal hContext As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal mzGroup As String, ByVal ReaderList As String, ByRef pcchReaders As Integer) As Integer
         Friend Declare Function SCardControl Lib "WINSCARD.DLL" (<[In]()> ByVal hCard As Integer, <[In]()> ByVal dwControlCode As Integer, <[In]()> ByRef pvInBuffer As Byte, <[In]()> ByVal cbInBufferSize As Integer, <Out()> ByRef pvOutBuffer As Byte, <[In]()> ByVal cbOutBufferSize As Integer, <Out()> ByRef pcbBytesReturned As Integer) As Integer
 
         Friend Declare Function SCardConnectA Lib "winscard.dll" (ByVal hContext As Integer, ByVal szReaderName As String, ByVal dwShareMode As Integer, ByVal dwPrefProtocol As Integer, ByRef hCard As Integer, ByRef ActiveProtocol As Integer) As Integer
@@ -1374,8 +1374,8 @@ Public Structure Scard_Status
 
             Next
             Return newstates
-        ElseIf vbReturn = SCardReaderErrorCode.SCARD_E_CANCELED OrElse _
-            vbReturn = SCardReaderErrorCode.SCARD_E_TIMEOUT Then
+        ElseIf (vbReturn And &HFFFFFFFFL) = SCardReaderErrorCode.SCARD_E_CANCELED OrElse _
+            (vbReturn And &HFFFFFFFFL) = SCardReaderErrorCode.SCARD_E_TIMEOUT Then
 
             'Cancelled or Timeout
             Return Nothing
@@ -1393,7 +1393,7 @@ Public Structure Scard_Status
     Public Class clsErrorMessage
         Private errorMsg As String
 
-        Private Declare Function formatMessage Lib "kernel32" Alias "FormatMessageA" (ByVal dwFlags As Integer, ByRef lpSource As Object, ByVal dwMessageId As Integer, ByVal dwLanguageId As Integer, ByVal lpBuffer As String, ByVal nSize As Integer, ByRef Arguments As Integer) As Integer
+        Private Declare Function formatMessage Lib "kernel32" Alias "FormatMessageA" (ByVal dwFlags As Integer, ByRef lpSource As Integer, ByVal dwMessageId As Integer, ByVal dwLanguageId As Integer, ByVal lpBuffer As String, ByVal nSize As Integer, ByRef Arguments As Integer) As Integer
 
         ReadOnly Property errMessage() As String
             Get

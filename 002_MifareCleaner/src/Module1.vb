@@ -6,6 +6,54 @@ Module Module1
     ''' </summary>
     Public SectorKeys(39) As String
 
+    ''' <summary>
+    ''' Usage: MifareCleaner [key ...]. Each key is the current key A of one sector, 12 hex digits,
+    ''' in sector order; later sectors take the last key, and with none every sector takes
+    ''' FFFFFFFFFFFF. Every sector of the card in the first reader whose key authenticates is reset
+    ''' to the factory state, block 0 aside. Returns 0 when every sector was cleaned, 1 when a key
+    ''' was refused, and 2 when there is no reader, no card or no Mifare card.
+    ''' </summary>
+    Function Main(ByVal args() As String) As Integer
+        Dim reader As New clsFENLARIA
+        Dim cardKind As clsFENLARIA.CardType
+        Dim result As Integer = 0
+        For sector As Integer = 0 To 39
+            SectorKeys(sector) = If(args.Length = 0, "FFFFFFFFFFFF", args(Math.Min(sector, args.Length - 1)))
+        Next
+        Try
+            reader.Reader = reader.CardReaders(0)
+            reader.connectToCard(clsPCSC.SCARD_SHARE.SCARD_SHARE_EXCLUSIVE, clsPCSC.SCARD_PROTOCOL.SCARD_PROTOCOL_DEFAULT)
+            cardKind = reader.FindCardType
+        Catch ex As Exception
+            Console.WriteLine("No card to clean: " & ex.Message)
+            reader.endSession()
+            Return 2
+        End Try
+        Mifare = cardKind = clsFENLARIA.CardType.Mifare1k OrElse cardKind = clsFENLARIA.CardType.Mifare4k
+        If Not Mifare Then
+            Console.WriteLine("The card in " & reader.Reader & " is not a Mifare 1K or 4K.")
+            reader.endSession()
+            Return 2
+        End If
+        For sector As Integer = 0 To CalcSector(If(cardKind = clsFENLARIA.CardType.Mifare1k, 63, 255))
+            reader.TransmitApdu(reader.Validate_KeyA(HexStrtoByt(SectorKeys(sector))))
+            If clsPCSC.APDUT1Response.Code(reader.TransmitApdu(reader.Authenticate_Key(CalcKeyBlock(sector), clsFENLARIA.KeyType.KeyA, 0))) <> &H9000 Then
+                Console.WriteLine("Sector " & sector & ": key " & SectorKeys(sector) & " was refused; left as it was.")
+                result = 1
+                Continue For
+            End If
+            ' The data blocks run back from the key block to the previous sector's; block 0 stays.
+            For block As Integer = CalcKeyBlock(sector) - 1 To 1 Step -1
+                If isKeyBlock(block) Then Exit For
+                reader.TransmitApdu(reader.Write_Binary(block, clsFENLARIA.ZeroData))
+            Next
+            reader.TransmitApdu(reader.Write_Binary(CalcKeyBlock(sector), reader.Sector_Config(clsFENLARIA.FFKeys, clsFENLARIA.StandardConfig, clsFENLARIA.FFKeys)))
+            Console.WriteLine("Sector " & sector & ": cleaned.")
+        Next
+        reader.endSession()
+        Return result
+    End Function
+
     Public Function ConvertToASCII(ByVal Input As String) As String
         Dim sRet As String = ""
         Dim x As Short
@@ -42,7 +90,7 @@ Module Module1
             ' Small sectors hold four blocks with the key block last, so sector 5 gives 23.
             CalcKeyBlock = MySectorNum * 4 + 3
         Else
-            CalcKeyBlock = (MySectorNum - 32) * 16 + 128
+            CalcKeyBlock = (MySectorNum - 32) * 16 + 143
         End If
     End Function
 
