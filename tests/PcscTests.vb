@@ -63,6 +63,7 @@ Public Class PcscTests
             Assert.InRange(clock.ElapsedMilliseconds, 0, 1000)
             Assert.False(pcsc.Enabled)
             Assert.False(pcsc.StatusThreadRunning)
+            pcsc.Enabled = False
         End Using
     End Sub
 
@@ -74,6 +75,7 @@ Public Class PcscTests
             Dim states = pcsc.GetStatusChangeDefaultValue()
             Assert.Equal({"R1", "R2"}, states.Select(Function(s) s.name))
             Assert.Single(pcsc.GetStatusChangeDefaultValue("R2"))
+            Assert.Throws(Of clsPCSC.PcScException)(Function() pcsc.GetStatusChange(100, states))
             pcsc.establishContext()
             states = pcsc.GetStatusChange(100, states)
             Assert.True(pcsc.Scard_State_BitSet(states(0).CurrentState, clsPCSC.SCARD_STATE.SCARD_STATE_EMPTY Or clsPCSC.SCARD_STATE.SCARD_STATE_CHANGED))

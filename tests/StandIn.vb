@@ -8,7 +8,13 @@ Imports System.IO
 ''' and the file "card" in it is the card (see stubs/winscard).
 ''' </summary>
 Friend Class StandIn
-    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "pcsc-" & Guid.NewGuid().ToString("N"))
+    Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "pcsc-tests")
+    Public ReadOnly Folder As String = Path.Combine(Root, Guid.NewGuid().ToString("N"))
+
+    ' The folders of the last run go when the next run begins.
+    Shared Sub New()
+        If Directory.Exists(Root) Then Directory.Delete(Root, True)
+    End Sub
 
     Public Sub New(ParamArray readers() As String)
         Directory.CreateDirectory(Folder)
