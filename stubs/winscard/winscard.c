@@ -209,6 +209,7 @@ static int32_t reader_state(const char *reader, unsigned char *atr, int32_t *atr
     long size;
     int32_t state;
     *atr_length = 0;
+    memset(atr, 0, 36);
     if (reader_index(reader) < 0) return ST_UNKNOWN;
     size = card_size(reader);
     if (size < 0) {
@@ -296,8 +297,9 @@ uint32_t SCardListReadersA(int32_t context, const char *groups, char *list, int3
 
 uint32_t SCardGetStatusChange(int32_t context, int32_t timeout, READERSTATE *states, int32_t count) {
     struct timespec start, now;
-    unsigned char atr[36];
-    int32_t state, length;
+    int n = count > 0 ? count : 1;
+    unsigned char atr[n][36];
+    int32_t state[n], length[n];
     int i, changed;
     clock_gettime(CLOCK_MONOTONIC, &start);
     for (;;) {
@@ -309,15 +311,16 @@ uint32_t SCardGetStatusChange(int32_t context, int32_t timeout, READERSTATE *sta
             return finish(E_CANCELLED);
         }
         for (i = 0, changed = 0; i < count; i++) {
-            state = reader_state(states[i].szReader, atr, &length);
-            changed |= state != (states[i].dwCurrentState & ~ST_CHANGED);
+            state[i] = reader_state(states[i].szReader, atr[i], &length[i]);
+            if (state[i] != (states[i].dwCurrentState & ~ST_CHANGED)) {
+                state[i] |= ST_CHANGED;
+                changed = 1;
+            }
         }
         for (i = 0; changed && i < count; i++) {
-            state = reader_state(states[i].szReader, atr, &length);
-            states[i].dwEventState = state;
-            if (state != (states[i].dwCurrentState & ~ST_CHANGED)) states[i].dwEventState |= ST_CHANGED;
-            states[i].cbAtr = length;
-            memcpy(states[i].rgbAtr, atr, sizeof atr);
+            states[i].dwEventState = state[i];
+            states[i].cbAtr = length[i];
+            memcpy(states[i].rgbAtr, atr[i], sizeof atr[i]);
         }
         if (changed) return finish(OK);
         pthread_mutex_unlock(&lock);
