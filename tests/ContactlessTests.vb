@@ -15,10 +15,17 @@ Public Class ContactlessTests
         Reader.A0Keys.CopyTo(image, 7 * 16)
         Reader.B0Keys.CopyTo(image, 7 * 16 + 10)
         Using card = StandIn.Connected(image, older)
-            For Each load In {card.Validate_KeyA(Reader.A0Keys), card.Validate_KeyB(Reader.B0Keys), card.Validate_key(Reader.KeyType.KeyA, Reader.A0Keys)}
+            For Each load In {card.Validate_KeyA(Reader.A0Keys), card.Validate_key(Reader.KeyType.KeyA, Reader.A0Keys)}
                 Assert.Equal(&H9000, Code(card, load))
                 Assert.Equal(&H9000, Code(card, card.Authenticate_Key(4, Reader.KeyType.KeyA, 0)))
             Next
+            Assert.Equal(&H9000, Code(card, card.Validate_KeyB(Reader.B0Keys)))
+            Assert.Equal(&H9000, Code(card, card.Authenticate_Key(4, Reader.KeyType.KeyB, 0)))
+            ' A key's value authenticates only as the key type it is in the trailer.
+            Assert.Equal(&H9000, Code(card, card.Validate_KeyA(Reader.B0Keys)))
+            Assert.Equal(&H6300, Code(card, card.Authenticate_Key(4, Reader.KeyType.KeyA, 0)))
+            Assert.Equal(&H9000, Code(card, card.Validate_KeyB(Reader.A0Keys)))
+            Assert.Equal(&H6300, Code(card, card.Authenticate_Key(4, Reader.KeyType.KeyB, 0)))
             Assert.Equal(&H9000, Code(card, card.Validate_KeyFF(Reader.FFKeys)))
             Assert.Equal(&H6300, Code(card, card.Authenticate_Key(7, Reader.KeyType.KeyB, 0)))
             Assert.Equal(&H9000, Code(card, card.Authenticate_Key(8, Reader.KeyType.KeyFF, 0)))

@@ -14,15 +14,21 @@ Public Class MifareCleanerTests
         clsFENLARIA.A0Keys.CopyTo(image, 7 * 16)
         Dim locked() As Byte = {&HB0, &HB1, &HB2, &HB3, &HB4, &HB5, &H78, &H77, &H88, 0, &HB0, &HB1, &HB2, &HB3, &HB4, &HB5}
         locked.CopyTo(image, 11 * 16)
+        ' Sector 3's key A is changed and its key B left at FF: FF must not pass as key A.
+        Dim changedKeyA() As Byte = {1, 2, 3, 4, 5, 6}
+        changedKeyA.CopyTo(image, 15 * 16)
+        Dim output As New IO.StringWriter
+        Console.SetOut(output)
         image(0) = &H99
         folder.Insert("R1", image)
         Assert.Equal(1, Module1.Main({"FFFFFFFFFFFF", "A0A1A2A3A4A5", "FFFFFFFFFFFF"}))
+        Assert.Contains("Sector 3: key FFFFFFFFFFFF was refused", output.ToString())
         Dim cleaned() As Byte = IO.File.ReadAllBytes(folder.CardFile("R1"))
         Dim factory() As Byte = StandIn.Mifare(1024)
         Assert.Equal(image.Take(16), cleaned.Take(16))
-        Assert.Equal(image.Skip(128).Take(64), cleaned.Skip(128).Take(64))
+        Assert.Equal(image.Skip(128).Take(128), cleaned.Skip(128).Take(128))
         For block As Integer = 1 To 63
-            If block < 8 OrElse block > 11 Then Assert.Equal(factory.Skip(block * 16).Take(16), cleaned.Skip(block * 16).Take(16))
+            If block < 8 OrElse block > 15 Then Assert.Equal(factory.Skip(block * 16).Take(16), cleaned.Skip(block * 16).Take(16))
         Next
     End Sub
 

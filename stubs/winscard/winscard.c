@@ -58,7 +58,7 @@ typedef struct {
 
 typedef struct { int32_t handle; int cancelled; } Context;
 typedef struct {
-    int32_t handle, context, protocol, auth_sector, key_loaded;
+    int32_t handle, context, protocol, auth_sector, key_loaded, key_type;
     char reader[NAME_LEN];
     unsigned char key[6];
 } Card;
@@ -526,6 +526,7 @@ static int mifare(Card *card, long size, const unsigned char *apdu, int lc, cons
         if (lc != 6) return status(reply, 0, 0x6700);
         memcpy(card->key, data, 6);
         card->key_loaded = 1;
+        card->key_type = cla == 0xFC ? p1 : p2; /* 60 key A, 61 key B, FF either */
         return status(reply, 0, 0x9000);
     }
     if (cla == 0xFF && ins == 0x88) block = p2;
@@ -540,8 +541,9 @@ static int mifare(Card *card, long size, const unsigned char *apdu, int lc, cons
     if (block < 0 || block >= nblocks) return status(reply, 0, 0x6A82);
     if (ins == 0x88 || ins == 0x86) {
         card_io(card->reader, trailer_of(sector_of(block)) * 16L, trailer, 16, 0);
-        card->auth_sector = card->key_loaded && (memcmp(card->key, trailer, 6) == 0 ||
-                                                 memcmp(card->key, trailer + 10, 6) == 0)
+        i = ins == 0x86 ? data[3] : card->key_type; /* FF 88 takes the type loaded with the key */
+        card->auth_sector = card->key_loaded && ((i != 0x61 && memcmp(card->key, trailer, 6) == 0) ||
+                                                 (i != 0x60 && memcmp(card->key, trailer + 10, 6) == 0))
                                 ? sector_of(block) : -1;
         return status(reply, 0, card->auth_sector < 0 ? 0x6300 : 0x9000);
     }
