@@ -541,9 +541,9 @@ static int mifare(Card *card, long size, const unsigned char *apdu, int lc, cons
     if (block < 0 || block >= nblocks) return status(reply, 0, 0x6A82);
     if (ins == 0x88 || ins == 0x86) {
         card_io(card->reader, trailer_of(sector_of(block)) * 16L, trailer, 16, 0);
-        i = ins == 0x86 ? data[3] : card->key_type; /* FF 88 takes the type loaded with the key */
-        card->auth_sector = card->key_loaded && ((i != 0x61 && memcmp(card->key, trailer, 6) == 0) ||
-                                                 (i != 0x60 && memcmp(card->key, trailer + 10, 6) == 0))
+        int type = ins == 0x86 ? data[3] : card->key_type; /* FF 88 takes the type loaded with the key */
+        card->auth_sector = card->key_loaded && ((type != 0x61 && memcmp(card->key, trailer, 6) == 0) ||
+                                                 (type != 0x60 && memcmp(card->key, trailer + 10, 6) == 0))
                                 ? sector_of(block) : -1;
         return status(reply, 0, card->auth_sector < 0 ? 0x6300 : 0x9000);
     }
