@@ -57,7 +57,7 @@ Public Class ContactlessTests
             Assert.Equal("FC-20-60-00-06-A0-A1-A2-A3-A4-A5", StandIn.Bytes(older.Validate_KeyA(Reader.A0Keys)))
             Assert.Equal("FC-20-61-00-06-FF-FF-FF-FF-FF-FF", StandIn.Bytes(older.Validate_key(Reader.KeyType.KeyB, Reader.FFKeys)))
             Assert.Equal("FC-20-FF-00-06-FF-FF-FF-FF-FF-FF", StandIn.Bytes(older.Validate_KeyFF(Reader.FFKeys)))
-            Assert.Equal("FF-88-00-09-00", StandIn.Bytes(older.Authenticate_Key(9, Reader.KeyType.KeyA, 0)))
+            Assert.Equal("FF-88-00-09-60", StandIn.Bytes(older.Authenticate_Key(9, Reader.KeyType.KeyA, 0)))
             Assert.Equal("FC-B0-09-00-00", StandIn.Bytes(older.Read_Binary(9)))
             Assert.Equal("FC-F0-09-C1-02-05-09", StandIn.Bytes(older.ValueBlock(9, Reader.ValueChange.decrement, 5)))
             Assert.Throws(Of OverflowException)(Function() older.ValueBlock(9, Reader.ValueChange.increment, 256))

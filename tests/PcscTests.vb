@@ -68,6 +68,29 @@ Public Class PcscTests
     End Sub
 
     <Fact>
+    Public Sub Enabled_KeepsOneStatusThread_AndStopsOneThatHasJustStarted()
+        Dim folder As New StandIn("R1")
+        Dim absent As Integer = 0
+        Dim pcsc As New clsPCSC
+        pcsc.Reader = "R1"
+        AddHandler pcsc.Card_NotPresent, Sub(sender, e) Threading.Interlocked.Increment(absent)
+        pcsc.Enabled = True
+        pcsc.Enabled = True
+        StandIn.WaitFor(Function() absent > 0)
+        Threading.Thread.Sleep(200)
+        Assert.Equal(1, absent)
+        ' Enabled = False right after True can come before the thread has its own context.
+        Dim restarts As Task = Task.Run(Sub()
+                                            For round As Integer = 1 To 300
+                                                pcsc.Enabled = False
+                                                pcsc.Enabled = True
+                                            Next
+                                        End Sub)
+        Assert.True(restarts.Wait(10000), "Enabled = False hung")
+        Assert.True(Task.Run(Sub() pcsc.Dispose()).Wait(5000), "Dispose hung")
+    End Sub
+
+    <Fact>
     Public Sub GetStatusChange_ReportsEachReader_TimesOutWhenNothingChanges_AndCancels()
         Dim folder As New StandIn("R1", "R2")
         folder.Insert("R2", StandIn.Mifare(1024))

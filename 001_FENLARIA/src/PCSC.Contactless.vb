@@ -432,7 +432,6 @@ Public Class clsFENLARIA
             Case KeyType.KeyFF
                 tmpAPDU.bLe = &HFF
         End Select
-        tmpAPDU.bLe = 0
         Return tmpAPDU
     End Function
 
@@ -677,7 +676,7 @@ Public Class clsFENLARIA
         Dim escapeapdu As New clsPCSC.APDURec
         ' Before connectToCard has run, _IFDVersion is still 0, so the wrapper uses class
         ' &HFD.
-        escapeapdu.bCLa = CByte(IIf(Me._IFDVersion >= &H70000000, &HFF, &HFD))
+        escapeapdu.bCLa = CByte(IIf(Me._IFDVersion >= 117440512, &HFF, &HFD))
         escapeapdu.bINS = &HCC
         escapeapdu.bP1 = 0
         escapeapdu.bP2 = 0

@@ -101,9 +101,8 @@ Public Class clsACR38_Synchronous
 
         Dim recbytes As Integer
         Dim Receiv(11) As Byte
-        ' Current_Card is set before the reader answers. After an exception or a False return,
-        ' ACSCardType still holds the requested type, and the PIN methods check it.
-        Current_Card = card
+        ' Current_Card is set only once the reader answers 90 00. After an exception or a False
+        ' return, ACSCardType still holds the type that was set before, and the PIN methods check it.
 
         ' The card type value is sent as one byte to the reader through a control call. Passing
         ' card 21 sends byte 21.
@@ -127,6 +126,7 @@ Public Class clsACR38_Synchronous
         ' reply returns False instead of throwing.
         If (Receiv(0) = &H90 And Receiv(1) = 0) Then
             Debug.WriteLine("SCardControl OK")
+            Current_Card = card
             Return True
         Else
             Debug.WriteLine("SCardControl FAILED")
@@ -352,11 +352,11 @@ Public Class clsACR38_Synchronous
         With oapdu
             ' 4428 - card provides 1024 bytes of data
             .bCLa = &HFF
-            ' Reading with protection bits uses instruction &HB0. A plain read uses &HB2.
+            ' Reading with protection bits uses instruction &HB2. A plain read uses &HB0.
             If withprotectionbits Then
-                .bINS = &HB0
-            Else
                 .bINS = &HB2
+            Else
+                .bINS = &HB0
             End If
             .bP1 = (address >> 8) And 3
             .bP2 = address And 255

@@ -506,20 +506,28 @@ Public Structure Scard_Status
         End Set
     End Property
     ''' <summary>
-    ''' Two contexts result: hContext (user scope), created here for card work, and a system-scope
-    ''' context that the thread creates for itself. The apartment must be set before Start, and
-    ''' success shows whether it was accepted.
+    ''' Two contexts result: hContext (user scope), created here for card work unless one exists,
+    ''' and a system-scope context that the thread creates for itself. A running thread is kept.
+    ''' The apartment must be set before Start, and success shows whether it was accepted.
     ''' </summary>
     <Description("Establishes a context to the winscard library and starts the status thread")> _
     Private Sub StartThread()
         Dim success As Boolean
-        Me.establishContext(SCARD_SCOPE.SCARD_SCOPE_USER)
+        If Me.cardeventthread IsNot Nothing AndAlso Me.cardeventthread.IsAlive Then
+            Return
+        End If
+        If Me.hContext = 0 Then
+            Me.establishContext(SCARD_SCOPE.SCARD_SCOPE_USER)
+        End If
         Debug.WriteLine("New Instance of clsPCSC initiated")
         Me.cardeventthread = New Thread(AddressOf Me.statuschangethread)
         Me.cardeventthread.Name = "winSCARD status change"
         success = Me.cardeventthread.TrySetApartmentState(ApartmentState.MTA)
         Debug.WriteLine("Starting Status Change thread with ApartmentState.MTA " & success.ToString)
         Me.cardeventthread.Priority = ThreadPriority.Lowest
+        SyncLock ThreadLock
+            Me._StatusThreadRunning = True
+        End SyncLock
 
         Me.cardeventthread.Start()
         Debug.WriteLine("winSCARD status change thread started")
@@ -611,16 +619,17 @@ Public Structure Scard_Status
                 ' Reader is read under the same lock its setter uses. An empty Reader watches
                 ' every attached reader; otherwise only the selected one is watched.
                 states_in_use = Me.GetStatusChangeDefaultValue(Me.Reader)
-                _StatusThreadRunning = True
             End SyncLock
             Do While Me.StatusThreadRunning
                 Try
                     ' The states returned by one wait are fed into the next, so each wait blocks
                     ' until a reader differs from the last reported state. Int32.MaxValue
                     ' milliseconds is about 24.8 days. On cancel or timeout the call returns
-                    ' Nothing instead of throwing. After StopThread has cleared the flag, the
-                    ' check below leaves the loop before that Nothing is enumerated.
-                    states_in_use = Me.GetStatusChange(Me.hContext_thread, System.Int32.MaxValue, states_in_use)
+                    ' Nothing instead of throwing; the last states are kept and the loop
+                    ' condition decides whether to wait again.
+                    Dim changed_states As ReaderState() = Me.GetStatusChange(Me.hContext_thread, System.Int32.MaxValue, states_in_use)
+                    If changed_states Is Nothing Then Continue Do
+                    states_in_use = changed_states
                 Catch ex As PcScException
                     ' Any other PC/SC failure ends monitoring: the loop exits at the next check
                     ' and the context is released in Finally.
@@ -901,8 +910,11 @@ Public Structure Scard_Status
         If Me.DesignMode = False Then
             Dim hConnectContext As Integer
             hConnectContext = Me.CreateContext(SCARD_SCOPE.SCARD_SCOPE_SYSTEM)
-            UpdateCardReaders = Me.UpdateCardReaders(hConnectContext)
-            winSCard.SCardReleaseContext(hConnectContext)
+            Try
+                UpdateCardReaders = Me.UpdateCardReaders(hConnectContext)
+            Finally
+                winSCard.SCardReleaseContext(hConnectContext)
+            End Try
         Else
 
             UpdateCardReaders = New Collections.Generic.List(Of String)
