@@ -676,7 +676,7 @@ Public Class clsFENLARIA
         Dim escapeapdu As New clsPCSC.APDURec
         ' Before connectToCard has run, _IFDVersion is still 0, so the wrapper uses class
         ' &HFD.
-        escapeapdu.bCLa = CByte(IIf(Me._IFDVersion >= 117440512, &HFF, &HFD))
+        escapeapdu.bCLa = CByte(IIf(Me.isPCSC2(), &HFF, &HFD))
         escapeapdu.bINS = &HCC
         escapeapdu.bP1 = 0
         escapeapdu.bP2 = 0
