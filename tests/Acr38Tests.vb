@@ -1,7 +1,7 @@
 Imports Card = FENLARIA.clsACR38_Synchronous
 
 ''' <summary>
-''' Jobs 11 and 12: clsACR38_Synchronous, its card type and its memory-card commands.
+''' clsACR38_Synchronous, its card type and its memory-card commands.
 ''' </summary>
 Public Class Acr38Tests
     Private Shared Function Connected(ByVal folder As StandIn) As Card

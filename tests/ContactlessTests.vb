@@ -1,7 +1,7 @@
 Imports Reader = FENLARIA.clsFENLARIA
 
 ''' <summary>
-''' Jobs 13 to 17: clsFENLARIA on a Mifare card, with both command sets: an older reader (version
+''' clsFENLARIA on a Mifare card, with both command sets: an older reader (version
 ''' below 0x07000000, class FC) and a PC/SC 2 reader.
 ''' </summary>
 Public Class ContactlessTests

@@ -1,7 +1,7 @@
 Imports Mifare_Cleaner
 
 ''' <summary>
-''' Job 18: MifareCleaner's Main cleans the card in the first reader, sector by sector.
+''' MifareCleaner's Main cleans the card in the first reader, sector by sector.
 ''' </summary>
 Public Class MifareCleanerTests
     <Fact>

@@ -1,7 +1,7 @@
 Imports System.Collections.Concurrent
 
 ''' <summary>
-''' Jobs 1 to 10: clsPCSC against the reader stand-in.
+''' clsPCSC against the reader stand-in.
 ''' </summary>
 Public Class PcscTests
     Private Const NoSmartcard As Integer = &H8010000C
