@@ -1,5 +1,5 @@
 /*
- * Stand-in for winscard.dll (and kernel32's FormatMessageA) so that 001_FENLARIA runs under
+ * Stand-in for winscard.dll (and kernel32's FormatMessageA) so that FENLARIA runs under
  * Mono on a machine with no card reader. It is not a PC/SC driver and talks to no device.
  *
  * Readers are the subfolders of the folder named by PCSC_STUB_DIR. A file "card" in a reader's
