@@ -659,7 +659,7 @@ Public Class clsFENLARIA
     Private Function SendEscapeCommandScardControl(ByVal command As Byte(), ByRef returnvalue As Byte()) As Boolean
         ' Every SCard_Control call in this class uses this same control code. A result of 0 is
         ' taken as success.
-        Dim result As Integer = SCard_Control(3225264, command, returnvalue)
+        Dim result As Integer = SCard_Control(IOCTL.IOCTL_SMARTCARD_CCID_ESCAPE, command, returnvalue)
         Return result = 0
     End Function
 
@@ -1128,7 +1128,7 @@ Public Class clsFENLARIA
             End If
             Dim retvalue As Byte() = New Byte(100) {}
             Dim bytArray() As Byte = {CCID_ESCAPE.READER_DISABLE_CNTLESS_RETRIES, &HFF}
-            Dim result As Integer = SCard_Control(3225264, bytArray, retvalue)
+            Dim result As Integer = SCard_Control(IOCTL.IOCTL_SMARTCARD_CCID_ESCAPE, bytArray, retvalue)
             If result = 0 Then
                 Return retvalue(retvalue.GetLowerBound(0)) = 0
             Else
@@ -1147,7 +1147,7 @@ Public Class clsFENLARIA
             Else
                 bytArray = New Byte() {CCID_ESCAPE.READER_DISABLE_CNTLESS_RETRIES, &H1}
             End If
-            Dim result As Integer = SCard_Control(3225264, bytArray, retvalue)
+            Dim result As Integer = SCard_Control(IOCTL.IOCTL_SMARTCARD_CCID_ESCAPE, bytArray, retvalue)
             If result <> 0 Then
                 Dim errmsg As New clsPCSC.clsErrorMessage(result)
                 Throw New clsPCSC.PcScException(errmsg.errMessage, result)
@@ -1197,7 +1197,7 @@ Public Class clsFENLARIA
         Get
             Dim bytArray() As Byte = {CCID_ESCAPE.READER_CNTLESS_RF_SWITCH, &HFF}
             Dim retvalue As Byte() = New Byte(0) {}
-            Dim result As Integer = SCard_Control(3225264, bytArray, retvalue)
+            Dim result As Integer = SCard_Control(IOCTL.IOCTL_SMARTCARD_CCID_ESCAPE, bytArray, retvalue)
             Return retvalue(0) = 0
         End Get
     End Property
@@ -1209,7 +1209,7 @@ Public Class clsFENLARIA
     Public Sub EnableField(ByVal enabled As Boolean)
         Dim bytArray() As Byte = {CCID_ESCAPE.READER_CNTLESS_RF_SWITCH, CByte(IIf(enabled, 1, 0))}
         Dim retvalue As Byte() = New Byte(100) {}
-        Dim result As Integer = SCard_Control(3225264, bytArray, retvalue)
+        Dim result As Integer = SCard_Control(IOCTL.IOCTL_SMARTCARD_CCID_ESCAPE, bytArray, retvalue)
     End Sub
 
     ''' <summary>
@@ -1222,7 +1222,7 @@ Public Class clsFENLARIA
             End If
             Dim bytArray() As Byte = {CCID_ESCAPE.READER_CNTLESS_BAUDRATE}
             Dim returnarray(100) As Byte
-            Dim result As Integer = SCard_Control(3225264, bytArray, returnarray)
+            Dim result As Integer = SCard_Control(IOCTL.IOCTL_SMARTCARD_CCID_ESCAPE, bytArray, returnarray)
             If result = 0 Then
                 Dim ArrayItem As Byte
                 Dim x As New System.Text.StringBuilder("Baudrate register is ")

@@ -108,7 +108,7 @@ Public Class clsACR38_Synchronous
         ' card 21 sends byte 21.
         Dim retCode As Integer = winSCard.SCardControl( _
             Cardhandle, _
-           3219504, _
+           IOCTL.IOCTL_SMARTCARD_SET_CARD_TYPE, _
            CByte(card), _
            4, _
            Receiv(0), _
