@@ -616,9 +616,9 @@ Public Class clsFENLARIA
         ' resultbuff is passed ByRef. On the APDU path it is replaced by the reply minus its
         ' status word, so the length returned depends on the transport. Failure returns an
         ' empty array.
-        Dim bytArry() As Byte = {CCID_ESCAPE.READER_CNTLESS_GET_ATS}
+        Dim bytArray() As Byte = {CCID_ESCAPE.READER_CNTLESS_GET_ATS}
         Dim resultbuff(100) As Byte
-        Dim result As Boolean = SendEscapeCommand(bytArry, resultbuff)
+        Dim result As Boolean = SendEscapeCommand(bytArray, resultbuff)
         If result = True Then
             Dim ArrayItem As Byte
             Dim x As New System.Text.StringBuilder()

@@ -102,7 +102,7 @@ Public Class clsPCSC
         SCARD_E_INVALID_PARAMETER = &H80100004UI
         SCARD_E_INVALID_TARGET = &H80100005UI
         SCARD_E_NO_MEMORY = &H80100006UI
-        SCARD_F_WAITED_TOO_ = &H80100007UI
+        SCARD_F_WAITED_TOO_LONG = &H80100007UI
         SCARD_E_INSUFFICIENT_BUFFER = &H80100008UI
         SCARD_E_UNKNOWN_READER = &H80100009UI
         SCARD_E_TIMEOUT = &H8010000AUI
@@ -882,7 +882,7 @@ Public Structure Scard_Status
             Return 0
         End If
     End Function
-    Private Function ReleaseContextAs() As Boolean
+    Private Function ReleaseContext() As Boolean
         Return Me.ReleaseContext(Me.hContext)
     End Function
     Private Function ReleaseContext(ByVal context As Integer) As Boolean
@@ -928,13 +928,13 @@ Public Structure Scard_Status
     ''' gives {"R1", "R2"}.
     ''' </summary>
     Private Function UpdateCardReaders(ByVal mycontext As Integer) As Collections.Generic.List(Of String)
-        Dim EmptyString As String = New String(" "c, 999)
+        Dim rdrBuffer As String = New String(" "c, 999)
         Dim lenofbyte As Integer = 999
         Dim retval As Integer
         Dim rdrList As New Collections.Generic.List(Of String)
         Dim tempArray() As String
         Dim tempString As String
-        retval = winSCard.SCardListReadersA(mycontext, Nothing, EmptyString, lenofbyte)
+        retval = winSCard.SCardListReadersA(mycontext, Nothing, rdrBuffer, lenofbyte)
         Dim eMsg As clsErrorMessage
         If retval <> SCARD_S_SUCCESS Then
             eMsg = New clsErrorMessage(retval)
@@ -942,8 +942,8 @@ Public Structure Scard_Status
                 Throw New PcScException(eMsg.errMessage, retval)
             End If
         End If
-        tempArray = EmptyString.Split(ControlChars.NullChar)
-        EmptyString = Nothing
+        tempArray = rdrBuffer.Split(ControlChars.NullChar)
+        rdrBuffer = Nothing
         rdrList.Clear()
         For Each tempString In tempArray
             If tempString.Trim.Length > 0 Then rdrList.Add(tempString)
@@ -1068,9 +1068,9 @@ Public Structure Scard_Status
 
     End Function
 
-    Private Function GetVendorIFDVersion(ByVal hcardl As Integer) As Byte()
+    Private Function GetVendorIFDVersion(ByVal hcard As Integer) As Byte()
         Dim Bytesreturn(7) As Byte
-        If GetReaderCapabilities(hcardl, SCardReaderCapability.VendorIFDVersion, Bytesreturn) = True Then
+        If GetReaderCapabilities(hcard, SCardReaderCapability.VendorIFDVersion, Bytesreturn) = True Then
             GetVendorIFDVersion = Bytesreturn
         Else
             Return New Byte() {0, 0, 0, 0, 0, 0, 0, 0}
@@ -1093,9 +1093,9 @@ Public Structure Scard_Status
 
     Public Function GetVendorName() As String
         Dim strVendor As String
-        Dim strByteOfATR(-1) As Byte
-        If GetReaderCapabilities(SCardReaderCapability.VendorName, strByteOfATR) = True Then
-            strVendor = Text.Encoding.ASCII.GetString(strByteOfATR)
+        Dim attrBytes(-1) As Byte
+        If GetReaderCapabilities(SCardReaderCapability.VendorName, attrBytes) = True Then
+            strVendor = Text.Encoding.ASCII.GetString(attrBytes)
             Return strVendor
         Else
             Return "Invalid Return"
@@ -1103,9 +1103,9 @@ Public Structure Scard_Status
     End Function
     Public Function GetVendorIFDType() As String
         Dim strVendor As String
-        Dim strByteOfATR(-1) As Byte
-        If GetReaderCapabilities(SCardReaderCapability.VendorIFDType, strByteOfATR) = True Then
-            strVendor = Text.Encoding.ASCII.GetString(strByteOfATR)
+        Dim attrBytes(-1) As Byte
+        If GetReaderCapabilities(SCardReaderCapability.VendorIFDType, attrBytes) = True Then
+            strVendor = Text.Encoding.ASCII.GetString(attrBytes)
             Return strVendor
         Else
             Return "Invalid Return"
@@ -1126,10 +1126,10 @@ Public Structure Scard_Status
 
     End Function
     Public Function GetDeviceFriendlyName() As String
-        Dim strByteOfATR(-1) As Byte
+        Dim attrBytes(-1) As Byte
 
-        If GetReaderCapabilities(SCardReaderCapability.DeviceFriendlyName, strByteOfATR) = True Then
-            Return Text.Encoding.ASCII.GetString(strByteOfATR)
+        If GetReaderCapabilities(SCardReaderCapability.DeviceFriendlyName, attrBytes) = True Then
+            Return Text.Encoding.ASCII.GetString(attrBytes)
         Else
             Return "Invalid Return"
         End If
@@ -1137,10 +1137,10 @@ Public Structure Scard_Status
 
     End Function
     Public Function GetDeviceSystemName() As String
-        Dim strByteOfATR(-1) As Byte
+        Dim attrBytes(-1) As Byte
 
-        If GetReaderCapabilities(SCardReaderCapability.DeviceSystemName, strByteOfATR) = True Then
-            Return Text.Encoding.ASCII.GetString(strByteOfATR)
+        If GetReaderCapabilities(SCardReaderCapability.DeviceSystemName, attrBytes) = True Then
+            Return Text.Encoding.ASCII.GetString(attrBytes)
         Else
             Return "Invalid Return"
         End If
@@ -1163,7 +1163,7 @@ Public Structure Scard_Status
         Dim io_send_request As SCARD_IO_REQUEST
         Dim io_recv_request As SCARD_IO_REQUEST
         Dim APDUCommand() As Byte
-        Dim responsesize As Integer = 0
+        Dim commandsize As Integer = 0
         Dim apduerror As clsErrorMessage
 
         ReDim APDUCommand(600)
@@ -1171,20 +1171,20 @@ Public Structure Scard_Status
 
         Dim ResponseLength As Integer = 600
         If apduCommandArray Is Nothing = False Then
-            responsesize = apduCommandArray.Length
+            commandsize = apduCommandArray.Length
             Array.Copy(apduCommandArray, APDUCommand, apduCommandArray.Length)
-            ReDim Preserve APDUCommand(responsesize - 1)
+            ReDim Preserve APDUCommand(commandsize - 1)
         End If
 
 
-        If responsesize > 0 Then
+        If commandsize > 0 Then
             io_send_request.dwProtocol = Me.CurrentProtocol
             ' cbPciLength is the size of SCARD_IO_REQUEST, two Integers, 8 bytes.
             io_send_request.cbPciLength = Len(io_send_request)
 
             io_recv_request.dwProtocol = Me.CurrentProtocol
             io_recv_request.cbPciLength = Len(io_recv_request)
-            result = winSCard.SCardTransmit(Me.hCard, io_send_request, APDUCommand(0), responsesize, io_recv_request, ResponseAPDU(0), ResponseLength)
+            result = winSCard.SCardTransmit(Me.hCard, io_send_request, APDUCommand(0), commandsize, io_recv_request, ResponseAPDU(0), ResponseLength)
         Else
             Throw New PcScException("No Data in APDU to transmit")
         End If
@@ -1303,8 +1303,8 @@ Public Structure Scard_Status
         Dim intReturn As Integer = 0
         intReturn = winSCard.SCardCancel(hCancelContext)
         If intReturn <> 0 Then
-            Dim lscp As New clsErrorMessage(intReturn)
-            Throw New PcScException(lscp.errMessage, intReturn)
+            Dim eMsg As New clsErrorMessage(intReturn)
+            Throw New PcScException(eMsg.errMessage, intReturn)
         End If
 
     End Function
@@ -1415,17 +1415,17 @@ Public Structure Scard_Status
         End Property
 
 
-        Public Sub New(ByVal Buffer As Integer)
-            Me.errorMsg = Me.errormsgStr(Buffer)
+        Public Sub New(ByVal errorCode As Integer)
+            Me.errorMsg = Me.errormsgStr(errorCode)
 
 
         End Sub
 
-        Private Function errormsgStr(ByVal buffer As Integer) As String
+        Private Function errormsgStr(ByVal errorCode As Integer) As String
             Dim sBuffer As String = New String(" "c, 999)
             Const FORMAT_MESSAGE_ALL As Integer = eFORMAT_MESSAGE.FORMAT_MESSAGE_IGNORE_INSERTS + eFORMAT_MESSAGE.FORMAT_MESSAGE_FROM_SYSTEM
 
-            formatMessage(FORMAT_MESSAGE_ALL, 0, buffer, 0, sBuffer, 999, 0)
+            formatMessage(FORMAT_MESSAGE_ALL, 0, errorCode, 0, sBuffer, 999, 0)
             errormsgStr = sBuffer.Trim()
 
 
