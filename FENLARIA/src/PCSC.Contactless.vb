@@ -746,7 +746,7 @@ Public Class clsFENLARIA
             Else
                 bytArray = New Byte() {CCID_ESCAPE.READER_DISABLE_CNTLESS_RETRIES, &H1}
             End If
-            Dim result As Boolean = SendEscapeCommand(bytArray)
+            SendEscapeCommand(bytArray)
         End Set
     End Property
 
@@ -1197,7 +1197,7 @@ Public Class clsFENLARIA
         Get
             Dim bytArray() As Byte = {CCID_ESCAPE.READER_CNTLESS_RF_SWITCH, &HFF}
             Dim retvalue As Byte() = New Byte(0) {}
-            Dim result As Integer = SCard_Control(IOCTL.IOCTL_SMARTCARD_CCID_ESCAPE, bytArray, retvalue)
+            SCard_Control(IOCTL.IOCTL_SMARTCARD_CCID_ESCAPE, bytArray, retvalue)
             Return retvalue(0) = 0
         End Get
     End Property
@@ -1209,7 +1209,7 @@ Public Class clsFENLARIA
     Public Sub EnableField(ByVal enabled As Boolean)
         Dim bytArray() As Byte = {CCID_ESCAPE.READER_CNTLESS_RF_SWITCH, CByte(IIf(enabled, 1, 0))}
         Dim retvalue As Byte() = New Byte(100) {}
-        Dim result As Integer = SCard_Control(IOCTL.IOCTL_SMARTCARD_CCID_ESCAPE, bytArray, retvalue)
+        SCard_Control(IOCTL.IOCTL_SMARTCARD_CCID_ESCAPE, bytArray, retvalue)
     End Sub
 
     ''' <summary>
@@ -1264,11 +1264,8 @@ Public Class clsFENLARIA
             For Each atrByte As Byte In GetAtr()
                 atrString.Append(atrByte.ToString("X2"))
             Next
-            ' Characters 15 to 24 are ATR bytes 7 to 11, and characters 25 and 26 are byte 12.
-            Dim rid As String = Mid(atrString.ToString(), 15, 10)
-            Dim standard As String = Mid(atrString.ToString(), 25, 2)
             Dim cardName As String = Mid(atrString.ToString(), 27, 4)
-            Select Case cardName.ToString().ToUpper()
+            Select Case cardName.ToUpper()
                 Case "0001"
                     Return CardType.Mifare1k
                 Case "0002"

@@ -605,7 +605,7 @@ Public Structure Scard_Status
 #Region "Properties"
     Public ReadOnly Property StatusThreadRunning() As Boolean
         Get
-            Return Object.Equals(Me._StatusThreadRunning, True)
+            Return Me._StatusThreadRunning
         End Get
     End Property
     <STAThread()> _
@@ -700,9 +700,7 @@ Public Structure Scard_Status
 
         Finally
             Debug.WriteLine("Status change thread ended")
-            Dim ret As Integer
-
-            ret = winSCard.SCardReleaseContext(Me.hContext_thread)
+            winSCard.SCardReleaseContext(Me.hContext_thread)
         End Try
 
     End Sub
@@ -789,11 +787,9 @@ Public Structure Scard_Status
     Public ReadOnly Property CardReaders() As Collections.Generic.List(Of String)
         Get
             If Me.DesignMode = True Then
-                Dim temp As New Collections.Generic.List(Of String)
-                Return temp
+                Return New Collections.Generic.List(Of String)
             Else
-                Dim lstTemp As Collections.Generic.List(Of String) = Me.UpdateCardReaders()
-                Return lstTemp
+                Return Me.UpdateCardReaders()
 
             End If
 
@@ -1224,13 +1220,12 @@ Public Structure Scard_Status
         ' So had to use a byte array, so that send variable would not be Null Terminated
         Dim BytesOut As Integer = 255
         Dim LenOfCommand As Integer
-        Dim vbbytecommand() As Byte = ControlCommand
         Dim lenOutput As Integer
-        LenOfCommand = vbbytecommand.Length
+        LenOfCommand = ControlCommand.Length
         lenOutput = ControlOut.Length
         Dim temp As Integer = 0
 
-        temp = winSCard.SCardControl(Me.hCard, ControlCode, vbbytecommand(0), LenOfCommand, ControlOut(0), lenOutput, BytesOut)
+        temp = winSCard.SCardControl(Me.hCard, ControlCode, ControlCommand(0), LenOfCommand, ControlOut(0), lenOutput, BytesOut)
 
         If temp <> 0 Then
             Dim eMsg As New clsErrorMessage(temp)
@@ -1318,7 +1313,6 @@ Public Structure Scard_Status
     Public Function GetStatusChangeDefaultValue(ByVal Reader As String) As ReaderState()
         Dim cardreaders As Generic.List(Of String) = Me.CardReaders
         Dim Count As Integer = CInt(IIf(Reader = "", cardreaders.Count, 1))
-        Dim mystates(Count - 1) As ReaderState
         Dim tempstates(Count - 1) As ReaderState
         Dim index As Integer
         For index = 0 To Count - 1
